@@ -1,0 +1,86 @@
+Imports Microsoft.SmallBasic.Library
+Imports System.Text
+
+<SmallBasicType()> _
+Public Module Settings
+    Private F As Dictionary(Of String, String)
+    ''' <summary>
+    ''' Stored beside the program: Prog.exe keeps its settings in Prog.exe.sbsettings.
+    ''' </summary>
+    Private SF As String = Reflection.Assembly.GetEntryAssembly.Location & ".sbsettings"
+
+    Public ReadOnly Property SettingFile() As Primitive
+        Get
+            Dim t As String = SF
+            Return t
+        End Get
+    End Property
+
+
+    Sub New()
+        f = LoadSettingFile()
+    End Sub
+
+    Private Function LoadSettingFile() As Dictionary(Of String, String)
+        Try
+            ' Created before reading, so a missing or unreadable file leaves an empty set.
+            F = New Dictionary(Of String, String)
+            Dim SL() As String = My.Computer.FileSystem.ReadAllText(SettingFile).Split(New String() {Chr(13), Chr(10)}, StringSplitOptions.RemoveEmptyEntries)
+            For Each V As String In SL
+                Try
+                    ' Both sides are escaped, so one "=" splits them; lines without it or with a
+                    ' repeated key are skipped.
+                    Dim t() As String = V.Split("=")
+                    F.Add(Uri.UnescapeDataString(t(0)), Uri.UnescapeDataString(t(1)))
+                Catch
+                End Try
+            Next
+            Return F
+        Catch
+            Return F
+        End Try
+    End Function
+
+    Private Function SaveSettingFile() As Primitive
+        Try
+            Dim SBI As New StringBuilder
+            For Each V As String In F.Keys
+                ' Escaping keeps "=" and line breaks out of the text, e.g. "a=b" becomes "a%3Db".
+                SBI.AppendLine(Uri.EscapeDataString(v) & "=" & Uri.EscapeDataString(F(v)))
+            Next
+            My.Computer.FileSystem.WriteAllText(SettingFile, SBI.ToString, False)
+            Return "True"
+        Catch ex As Exception
+            Return "False"
+        End Try
+    End Function
+
+    Public Function [Get](ByVal PropertyName As Primitive) As Primitive
+        Try
+            If F.ContainsKey(PropertyName) Then Return F(PropertyName)
+            Return ""
+        Catch ex As Exception
+            Return ""
+        End Try
+    End Function
+
+    Public Sub [Set](ByVal PropertyName As Primitive, ByVal StrValue As Primitive)
+        Try
+            ' An empty value deletes the key, so Get returns "" for both.
+            If StrValue.ToString = "" Then
+                F.Remove(PropertyName)
+            ElseIf F.ContainsKey(PropertyName) Then
+                F(PropertyName) = StrValue
+            Else
+                F.Add(PropertyName, StrValue)
+            End If
+            SaveSettingFile()
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Public Sub ClearAll()
+        F = New Dictionary(Of String, String)
+        SaveSettingFile()
+    End Sub
+End Module

@@ -1,0 +1,103 @@
+using System;
+using Microsoft.SmallBasic.Library;
+
+namespace Spawn
+{
+    /// <summary>
+    /// This attribute lets Small Basic scripts call the class as Process.
+    /// </summary>
+    [SmallBasicType]
+    public static class Process
+    {
+        //
+        // This will start a process
+        //
+        public static Primitive Start(Primitive application)
+        {
+            // Let's make sure everything works
+            try
+            {
+                // Let's return the ID of the process
+                return System.Diagnostics.Process.Start(application).Id;
+            }
+            catch
+            {
+                // There is an error, let's return -1
+                return -1;
+            }
+        }     
+        //
+        // This will stop a process
+        //
+        public static Primitive Stop(Primitive ID)
+        {
+            // Let's make sure everything works
+            try
+            {
+                // This will stop the process
+                System.Diagnostics.Process.GetProcessById(ID).Kill();
+                // Let's return boolean
+                return "True";
+            }
+            catch
+            {
+                // There is an error, let's return boolean
+                return "False";
+            }
+        }                
+        //
+        // This will get all processes
+        //
+        public static Primitive GetProcesses()
+        {
+            // Let's make sure everything works
+            try
+            {
+                // This will get the length of the processes
+                System.Diagnostics.Process[] ALLP = System.Diagnostics.Process.GetProcesses();
+                // Length is the process count when the list is taken; if there are no processes,
+                // the result is an empty string.
+                int Length = ALLP.GetLength(0); 
+                // Create 2 arrays
+                string[] ID = new string[Length];
+                // Name[i] and ID[i] describe the same process at every index.
+                string[] Name = new string[Length];
+                int i; int j;
+                // Let's add all the processes to the arrays
+                for (i = 0; i < Length; i++)
+                {
+                    // The D format writes the ID as plain decimal digits with no separators, so it
+                    // reads back as a number.
+                    ID[i] = System.String.Format("{0:D}", ALLP[i].Id);
+                    Name[i] = ALLP[i].ProcessName;
+                }
+                // Let's arange the arrays.
+                for (i = 0; i < (Length - 1); i++)
+                    for (j = i + 1; j < Length; j++)
+                        // Let's do the sorting
+                        if (System.String.Compare(Name[j], Name[i]) < 0)
+                        {
+                            // ID and Name are swapped together so each ID stays paired with its
+                            // own name while the names are sorted.
+                            String TemP = ID[i];
+                            ID[i] = ID[j]; ID[j] = TemP;
+                            TemP = Name[i]; Name[i] = Name[j]; Name[j] = TemP;
+                        }
+                // Create an array and add the processes
+                string Data = "";
+                // Each pair is written as name=id followed by a semicolon, which is the text form
+                // of a Small Basic array, so two processes named a and b with IDs 12 and 7 give
+                // "a=12;b=7;".
+                for (i = 0; i < Length; i++)
+                    Data = Data + Name[i] + "=" + ID[i] + ";";
+                // This will return the array
+                return Data;
+            }
+            catch
+            {
+                // This will return an empty value
+                return "";
+            }
+        }                        
+    }
+}
