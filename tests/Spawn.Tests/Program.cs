@@ -1,0 +1,89 @@
+// Runs the Spawn tests under Mono and ends with "N passed, N failed".
+using System;
+using System.IO;
+using System.Linq;
+using Primitive = Microsoft.SmallBasic.Library.Primitive;
+using Xunit;
+using SysProcess = System.Diagnostics.Process;
+
+internal static class Program
+{
+    private static int _passed, _failed;
+
+    private static int Main()
+    {
+        Run("Start gives an id that GetProcesses lists as name=id; Stop ends it", StartListStop);
+        Run("a failed Start gives -1 and a Stop of an unknown id False", FailedStartAndStop);
+        Run("the list is sorted by name and keeps each id beside its own name", ListSortedAndPaired);
+        Console.WriteLine($"{_passed} passed, {_failed} failed");
+        return _failed == 0 ? 0 : 1;
+    }
+
+    private static void Run(string name, Action test)
+    {
+        try { test(); _passed++; Console.WriteLine("PASS " + name); }
+        catch (Exception e) { _failed++; Console.WriteLine("FAIL " + name + Environment.NewLine + e); }
+    }
+
+    // A script whose interpreter is a copy of sh under a name no other process has.
+    private static string MakeWaitingScript()
+    {
+        string folder = Path.Combine(Path.GetTempPath(), "spawn-tests-" + SysProcess.GetCurrentProcess().Id);
+        Directory.CreateDirectory(folder);
+        string shell = Path.Combine(folder, "spawnshell");
+        File.Copy("/bin/sh", shell, true);
+        string script = Path.Combine(folder, "wait.sh");
+        File.WriteAllText(script, "#!" + shell + "\nsleep 30\n");
+        SysProcess.Start("chmod", "+x \"" + shell + "\" \"" + script + "\"").WaitForExit();
+        return script;
+    }
+
+    private static void StartListStop()
+    {
+        Primitive id = Spawn.Process.Start(MakeWaitingScript());
+        Assert.True(id > 0, "Start gave " + id);
+        string name = SysProcess.GetProcessById(id).ProcessName;
+
+        Primitive list = Spawn.Process.GetProcesses();
+        Assert.Contains(name + "=" + id + ";", (string)list);
+        Assert.Equal((string)id, Primitive.GetArrayValue(list, name));
+
+        Assert.Equal("True", (string)Spawn.Process.Stop(id));
+        Assert.DoesNotContain("=" + id + ";", (string)WaitUntilGone(id));
+    }
+
+    private static Primitive WaitUntilGone(int id)
+    {
+        for (int i = 0; i < 50; i++)
+        {
+            Primitive list = Spawn.Process.GetProcesses();
+            if (!((string)list).Contains("=" + id + ";")) return list;
+            System.Threading.Thread.Sleep(100);
+        }
+        return Spawn.Process.GetProcesses();
+    }
+
+    private static void FailedStartAndStop()
+    {
+        Assert.Equal("-1", (string)Spawn.Process.Start("/no/such/program"));
+        Assert.Equal("False", (string)Spawn.Process.Stop(int.MaxValue));
+    }
+
+    private static void ListSortedAndPaired()
+    {
+        string text = Spawn.Process.GetProcesses();
+        var pairs = text.Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries)
+            .Select(p => p.Split('=')).Select(p => new { Name = p[0], Id = int.Parse(p[1]) }).ToList();
+        Assert.True(pairs.Count > 1);
+        for (int i = 1; i < pairs.Count; i++)
+            Assert.True(string.Compare(pairs[i - 1].Name, pairs[i].Name) <= 0, pairs[i - 1].Name + " before " + pairs[i].Name);
+
+        Primitive list = text;
+        foreach (var unique in pairs.GroupBy(p => p.Name).Where(g => g.Count() == 1).Select(g => g.First()))
+        {
+            Assert.Equal(unique.Id.ToString(), (string)Primitive.GetArrayValue(list, unique.Name));
+            try { Assert.Equal(unique.Name, SysProcess.GetProcessById(unique.Id).ProcessName); }
+            catch (ArgumentException) { } // the process ended since the list was taken
+        }
+    }
+}
