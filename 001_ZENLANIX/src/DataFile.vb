@@ -1,6 +1,6 @@
 Imports Microsoft.SmallBasic.Library
 
-<SmallBasic.Library.SmallBasicType()> _
+<Microsoft.SmallBasic.Library.SmallBasicType()> _
 Public Module DataFile
     ''' <summary>
     ''' The class registers all Files Being Used in the program
