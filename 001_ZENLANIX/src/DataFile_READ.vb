@@ -75,10 +75,12 @@ Class DataFile_READ
         If ReadType() = "Stack" Then
             ' Items were percent-escaped when written, so a line break inside a value cannot split
             ' it.
-            ReadStack = CurrentNode.InnerXml.Split(New String() {vbCrLf}, StringSplitOptions.None)
-            For I = 0 To ReadStack.Length - 1
-                ReadStack(I) = System.Uri.UnescapeDataString(ReadStack(I))
+            ' A local array: "ReadStack(I)" would call this function again instead of indexing.
+            Dim Items() As String = CurrentNode.InnerXml.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
+            For I = 0 To Items.Length - 1
+                Items(I) = System.Uri.UnescapeDataString(Items(I))
             Next
+            ReadStack = Items
         End If
 
         Try
@@ -91,7 +93,7 @@ Class DataFile_READ
     Public Function ReadArray() As Microsoft.SmallBasic.Library.Primitive
         Dim Data As New Generic.Dictionary(Of Microsoft.SmallBasic.Library.Primitive, Microsoft.SmallBasic.Library.Primitive)
         If ReadType() = "Array" Then
-            Dim Items() As String = CurrentNode.InnerXml.Split(New String() {vbCrLf}, StringSplitOptions.None)
+            Dim Items() As String = CurrentNode.InnerXml.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
             For I = 0 To Items.Length - 1
                 Try
                     ' Splits on the first "=" only. A line without "=" has no value and is skipped

@@ -4,7 +4,7 @@ Module DicExtensions
     ''' </summary>
     Friend Function DicContainsValue(ByVal Dic As Dictionary(Of String, Object), ByVal Obj As Object) As KeyValuePair(Of String, Boolean)
         For Each Key As String In Dic.Keys
-            If Dic(Key) = Obj Then
+            If Object.Equals(Dic(Key), Obj) Then
                 Return New KeyValuePair(Of String, Boolean)(Key, True)
             End If
         Next

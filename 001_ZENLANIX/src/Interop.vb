@@ -65,7 +65,7 @@ Partial Public Module Interop
             Return _Dic(H)
         End If
         If value.StartsWith("IMG://") Then
-            Return savedImages(value.Substring(6))
+            Return SavedImage(value.Substring(6))
         End If
         If value.StartsWith("STR://") Then
             Return value.Substring(6)

@@ -63,4 +63,11 @@ Partial Public Module Interop
         End If
         Return Name
     End Function
+    ''' <summary>
+    ''' An image of the image list, for ValueOf. Kept out of ValueOf, whose other handles then work
+    ''' where WPF, which the image list's type needs, is missing.
+    ''' </summary>
+    Private Function SavedImage(ByVal Name As String) As Object
+        Return savedImages(Name)
+    End Function
 End Module
