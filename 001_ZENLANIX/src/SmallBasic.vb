@@ -71,7 +71,8 @@ Public Module SmallBasic
   Friend ReadOnly Reg2 As New Regex("^\s*EndIf\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
   Friend ReadOnly Reg3 As New Regex("^\s*EndWhile\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
   Friend ReadOnly Reg4 As New Regex("^\s*For ([a-z0-9_]*)\s*=", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
-  Friend ReadOnly Reg5 As New Regex("^\s*([a-z0-9_]*)\[(.*)]\s*=\s*(.*)$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+  ' The CR of a CR LF line break stays out of the assigned value.
+  Friend ReadOnly Reg5 As New Regex("^\s*([a-z0-9_]*)\[(.*)]\s*=\s*(.*?)\r?$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
   Friend ReadOnly Reg6 As New Regex("([a-z0-9_]*)\[(.*)]", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
   Private _OldOptions As StringCollection
   Private ReadOnly _Asyncs As New List(Of Threading.Thread)

@@ -69,6 +69,12 @@ namespace Microsoft.SmallBasic.Library
 
         public static bool operator !=(Primitive a, Primitive b) => !(a == b);
 
+        // Text on the right is compared as a Primitive; without these, comparing a Primitive with a
+        // string would be ambiguous between this type's operators and the string's.
+        public static bool operator ==(Primitive a, string b) => a == new Primitive(b);
+
+        public static bool operator !=(Primitive a, string b) => !(a == new Primitive(b));
+
         public static bool operator <(Primitive a, Primitive b) => a.Number < b.Number;
 
         public static bool operator >(Primitive a, Primitive b) => a.Number > b.Number;

@@ -16,6 +16,7 @@ Module TestRunner
         DebugTests.Run()
         KeyboardTests.Run()
         InstancesTests.Run()
+        EvalTests.Run()
         Console.WriteLine(Passed & " passed, " & Failed & " failed")
         Return If(Failed = 0, 0, 1)
     End Function
