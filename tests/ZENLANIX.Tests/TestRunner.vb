@@ -17,6 +17,7 @@ Module TestRunner
         KeyboardTests.Run()
         InstancesTests.Run()
         EvalTests.Run()
+        FTPTests.Run()
         Console.WriteLine(Passed & " passed, " & Failed & " failed")
         Return If(Failed = 0, 0, 1)
     End Function
