@@ -75,13 +75,13 @@ internal sealed class _SmallBasicProgram
             {
                 // Default start times are (c + 6):00. For example, c = 1 gives 7:00 and c = 11
                 // gives 17:00.
-                Microsoft.SmallBasic.Library.File.WriteLine(path + "/input/starttimes.data", c, System.Convert.ToString((c + 6)) + ":00");
+                Microsoft.SmallBasic.Library.File.WriteLine(path + "/input/starttimes.data", c, System.Convert.ToString((string)(c + 6)) + ":00");
             }
             
             if ((Microsoft.SmallBasic.Library.File.ReadLine(path + "/input/endtimes.data", c) == ""))
             {
                 // Default end times are 45 minutes after the start, so c = 1 gives 8:45.
-                Microsoft.SmallBasic.Library.File.WriteLine(path + "/input/endtimes.data", c, System.Convert.ToString((c + 6)) + ":45");
+                Microsoft.SmallBasic.Library.File.WriteLine(path + "/input/endtimes.data", c, System.Convert.ToString((string)(c + 6)) + ":45");
             }
             
             c = (c + 1);
