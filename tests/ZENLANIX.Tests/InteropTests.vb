@@ -66,7 +66,8 @@ Module InteropTests
         Check("Interop.ConvertDelegate to System.EventHandler, AddEventHandler and RemoveEventHandler", Sub()
             SetVariable("counter", 0)
             Dim Handler = ZENLANIX.Interop.ConvertDelegate(ZENLANIX.Interop.ConvertSubToDelegate("IncrementCounter"), "System.EventHandler")
-            Dim Component = ZENLANIX.Interop.CreateObject("System.ComponentModel.Component, System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089", "")
+            ' A type name without its assembly is looked up in the assemblies ZENLANIX references.
+            Dim Component = ZENLANIX.Interop.CreateObject("System.ComponentModel.Component", "")
             Assert.Equal("True", CStr(ZENLANIX.Interop.AddEventHandler(Component, "Disposed", Handler)))
             ZENLANIX.Interop.CallSub(Component, "Dispose", "")
             Assert.Equal("1", Variable("counter"))
