@@ -55,7 +55,7 @@ Partial Public Module Interop
     Private Function VBTypeName(ByVal T As Type) As String
         If T.IsByRef Then Return VBTypeName(T.GetElementType())
         If T.IsArray Then Return VBTypeName(T.GetElementType()) & "(" & New String(","c, T.GetArrayRank() - 1) & ")"
-        Dim Name = "Global." & T.Namespace & "." & T.Name
+        Dim Name = "Global." & If(T.Namespace Is Nothing, "", T.Namespace & ".") & T.Name
         If T.IsNested Then Name = VBTypeName(T.DeclaringType) & "." & T.Name
         If T.IsGenericType Then
             Name = Name.Substring(0, Name.IndexOf("`"c))

@@ -30,9 +30,7 @@ namespace Microsoft.SmallBasic.Library
 
         private string Text => _primitive ?? "";
 
-        public bool IsArray => _arrayMap != null;
-
-        public bool IsNumber => TryNumber(Text, out _);
+        private bool IsNumber => TryNumber(Text, out _);
 
         public override string ToString() => Text;
 
