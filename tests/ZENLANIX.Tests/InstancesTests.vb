@@ -3,13 +3,7 @@ Imports Microsoft.SmallBasic.Library
 Module InstancesTests
     Sub Run()
         Check("Instances.MainSub runs the sub that /main: names on the command line", Sub()
-            Dim Info As New Diagnostics.ProcessStartInfo("mono", """" & Reflection.Assembly.GetEntryAssembly().Location & """ /main:ChooseMe") With {
-                .UseShellExecute = False, .RedirectStandardOutput = True}
-            Using Child = Diagnostics.Process.Start(Info)
-                Dim Output = Child.StandardOutput.ReadToEnd()
-                Child.WaitForExit()
-                Assert.Equal("ChooseMe ran", Output.Trim())
-            End Using
+            Assert.Equal("ChooseMe ran", RunChild("ChooseMe"))
         End Sub)
 
         Check("Instances: this program is the main instance, and instance -1 is this program", Sub()
@@ -30,4 +24,17 @@ Module InstancesTests
             Assert.Equal("2", Variable("counter"))
         End Sub)
     End Sub
+
+    ''' <summary>
+    ''' Runs this program again with /main:SubName and gives what it printed.
+    ''' </summary>
+    Function RunChild(ByVal SubName As String) As String
+        Dim Info As New Diagnostics.ProcessStartInfo("mono", """" & Reflection.Assembly.GetEntryAssembly().Location & """ /main:" & SubName) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        Using Child = Diagnostics.Process.Start(Info)
+            Dim Output = Child.StandardOutput.ReadToEnd()
+            Child.WaitForExit()
+            Return Output.Trim()
+        End Using
+    End Function
 End Module

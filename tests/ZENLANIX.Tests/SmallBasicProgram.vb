@@ -13,6 +13,10 @@ Module SmallBasicProgram
     Private items As Primitive
     Private chosen As Primitive
 
+    ''' <summary>
+    ''' Starts through Instances.MainSub, whose default sub runs the tests; a child started with
+    ''' /main:NAME runs that sub instead.
+    ''' </summary>
     Friend Sub Main()
         ZENLANIX.Instances.MainSub("RunTests")
     End Sub
@@ -41,5 +45,9 @@ Module SmallBasicProgram
 
     Private Sub ChooseMe()
         Console.WriteLine("ChooseMe ran")
+    End Sub
+
+    Private Sub PrintSetting()
+        Console.WriteLine(ZENLANIX.Settings.Get("colour").ToString())
     End Sub
 End Module
