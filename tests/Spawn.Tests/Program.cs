@@ -71,7 +71,9 @@ internal static class Program
 
     private static void ListSortedAndPaired()
     {
+        var before = SysProcess.GetProcesses().ToDictionary(p => p.Id, p => p.ProcessName);
         string text = Spawn.Process.GetProcesses();
+        var after = SysProcess.GetProcesses().ToDictionary(p => p.Id, p => p.ProcessName);
         var pairs = text.Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries)
             .Select(p => p.Split('=')).Select(p => new { Name = p[0], Id = int.Parse(p[1]) }).ToList();
         Assert.True(pairs.Count > 1);
@@ -82,8 +84,9 @@ internal static class Program
         foreach (var unique in pairs.GroupBy(p => p.Name).Where(g => g.Count() == 1).Select(g => g.First()))
         {
             Assert.Equal(unique.Id.ToString(), (string)Primitive.GetArrayValue(list, unique.Name));
-            try { Assert.Equal(unique.Name, SysProcess.GetProcessById(unique.Id).ProcessName); }
-            catch (ArgumentException) { } // the process ended since the list was taken
+            // Only where the process kept its name (kernel workers rename themselves) and lived throughout.
+            if (before.TryGetValue(unique.Id, out string was) && after.TryGetValue(unique.Id, out string now) && was == now)
+                Assert.Equal(was, unique.Name);
         }
     }
 }
