@@ -75,7 +75,9 @@ Public Module Clipboard
         NewImage.BeginInit()
         MS.Position = 0  'In case it was already consumed
         NewImage.StreamSource = MS
+        NewImage.CacheOption = BitmapCacheOption.OnLoad
         NewImage.EndInit()
+        NewImage.Freeze()
         Dim NewName As String = Shapes_Internal.CallGWinSubInternal("GenerateNewName", "ImageList")
         savedImages.Add(NewName, NewImage)
         Return New Primitive(NewName)

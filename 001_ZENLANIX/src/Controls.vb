@@ -498,6 +498,7 @@ Public Module Controls
 
         ' The keywords GoBack, GoForward and GoHome are matched case-sensitively. Any other text
         ' is taken as an address.
+        Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New Object() {New Internal.InvokeHelperWithReturn(Function() As Object
         Select Case URL.ToString()
             Case "GoBack"
                 CType(Shapes_Internal.GetShape(WebBrowserCtrl), System.Windows.Controls.WebBrowser).GoBack()
@@ -515,6 +516,8 @@ Public Module Controls
                     SetText(WebBrowserCtrl, "http://" + URL.ToString())
                 End If
         End Select
+                                                                                                                      Return Nothing
+                                                                                                                  End Function)})
     End Sub
     Public Function GetUrlOfWebBrowser(WebBrowserCtrl As Primitive) As Primitive
         Return GetText(WebBrowserCtrl)
@@ -582,6 +585,7 @@ Public Module Controls
 
     Public Function GetRotationAngle(Shape As Primitive) As Primitive
         Try
+            Return CType(Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New Object() {New Internal.InvokeHelperWithReturn(Function() As Primitive
             Dim rotate As RotateTransform = Nothing
             ' A shape that has never been rotated has no entry here, so its angle reads as 0.
             Shapes_Internal.GetShapesInternal("_rotateTransformMap").TryGetValue(Shape, rotate)
@@ -589,6 +593,7 @@ Public Module Controls
                 Return CDbl(rotate.Angle)
             End If
             Return 0
+                                                                                                                       End Function)}), Primitive)
         Catch ex As Exception
             Return 0
         End Try
@@ -947,6 +952,7 @@ Public Module Controls
 #Region "BackGround, BorderColor"
     Public Function SetBackground(Shape As Primitive, Color As Primitive) As Primitive
         Try
+            Return CType(Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New Object() {New Internal.InvokeHelperWithReturn(Function() As Primitive
             Dim Ctrl As FrameworkElement = Shapes_Internal.GetShape(Shape)
             Dim brush As New System.Windows.Media.SolidColorBrush(CType(Shapes_Internal.CallGWinSubInternal("GetColorFromString", New Object() {CStr(Color)}), Windows.Media.Color))
             ' Shapes take the colour as Fill and controls as Background. Elements that are
@@ -962,6 +968,7 @@ Public Module Controls
             End If
             shp.Fill = brush
             Return "True"
+                                                                                                                       End Function)}), Primitive)
         Catch ex As Exception
             Return "False"
         End Try
@@ -971,6 +978,7 @@ Public Module Controls
 
     Public Function GetBackground(Shape As Primitive) As Primitive
         Try
+            Return CType(Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New Object() {New Internal.InvokeHelperWithReturn(Function() As Primitive
             Dim Ctrl As FrameworkElement = Shapes_Internal.GetShape(Shape)
             Dim shp As Windows.Shapes.Shape = TryCast(Ctrl, Windows.Shapes.Shape)
             Dim brush As System.Windows.Media.SolidColorBrush = Nothing
@@ -989,6 +997,7 @@ Public Module Controls
             ' Only R, G and B are passed on, so the alpha channel of the brush is lost in the
             ' returned colour.
             Return Microsoft.SmallBasic.Library.GraphicsWindow.GetColorFromRGB(CType(CInt(clr.R), Primitive), CType(CInt(clr.G), Primitive), CType(CInt(clr.B), Primitive))
+                                                                                                                       End Function)}), Primitive)
         Catch
             Return ""
         End Try
@@ -996,6 +1005,7 @@ Public Module Controls
 
     Public Function SetBorderColor(Shape As Primitive, Color As Primitive) As Primitive
         Try
+            Return CType(Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New Object() {New Internal.InvokeHelperWithReturn(Function() As Primitive
             Dim Ctrl As FrameworkElement = Shapes_Internal.GetShape(Shape)
             Dim brush As New System.Windows.Media.SolidColorBrush(CType(Shapes_Internal.CallGWinSubInternal("GetColorFromString", New Object() {CStr(Color)}), Windows.Media.Color))
             ' Shapes take the colour as Stroke and controls as BorderBrush. Other elements are
@@ -1011,6 +1021,7 @@ Public Module Controls
             End If
             shp.Stroke = brush
             Return "True"
+                                                                                                                       End Function)}), Primitive)
         Catch ex As Exception
             Return "False"
         End Try
@@ -1019,6 +1030,7 @@ Public Module Controls
 
     Public Function GetBorderColor(Shape As Primitive) As Primitive
         Try
+            Return CType(Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New Object() {New Internal.InvokeHelperWithReturn(Function() As Primitive
             Dim Ctrl As FrameworkElement = Shapes_Internal.GetShape(Shape)
             Dim shp As Windows.Shapes.Shape = TryCast(Ctrl, Windows.Shapes.Shape)
             Dim brush As System.Windows.Media.SolidColorBrush = Nothing
@@ -1035,6 +1047,7 @@ Public Module Controls
             End If
             Dim clr As Windows.Media.Color = brush.Color
             Return Microsoft.SmallBasic.Library.GraphicsWindow.GetColorFromRGB(CType(CInt(clr.R), Primitive), CType(CInt(clr.G), Primitive), CType(CInt(clr.B), Primitive))
+                                                                                                                       End Function)}), Primitive)
         Catch
             Return ""
         End Try

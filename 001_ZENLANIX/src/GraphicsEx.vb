@@ -68,7 +68,9 @@ Module Shapes_Internal
         BI.BeginInit()
         ' MS is handed over as StreamSource and left open, already rewound to 0.
         BI.StreamSource = MS
+        BI.CacheOption = BitmapCacheOption.OnLoad
         BI.EndInit()
+        BI.Freeze()
         Return BI
     End Function
 

@@ -134,7 +134,12 @@ namespace Microsoft.SmallBasic.Library
         private static void NewDrawing(double width, double height)
         {
             var drawing = new RenderTargetBitmap(System.Math.Max(1, (int)width), System.Math.Max(1, (int)height), 96, 96, PixelFormats.Pbgra32);
-            if (_drawing != null) drawing.Render(new Image { Source = _drawing, Width = _drawing.PixelWidth, Height = _drawing.PixelHeight });
+            if (_drawing != null)
+            {
+                var old = new DrawingVisual();
+                using (DrawingContext context = old.RenderOpen()) context.DrawImage(_drawing, new Rect(0, 0, _drawing.PixelWidth, _drawing.PixelHeight));
+                drawing.Render(old);
+            }
             _drawing = drawing;
             _drawingImage.Source = drawing;
         }
