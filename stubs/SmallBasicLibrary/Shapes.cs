@@ -59,11 +59,12 @@ namespace Microsoft.SmallBasic.Library
             rotate.Angle = angle;
         });
 
-        public static void Remove(Primitive shapeName)
+        // On the window's thread, where Rotate and Clear change the same map.
+        public static void Remove(Primitive shapeName) => GraphicsWindow.Invoke(() =>
         {
             GraphicsWindow.RemoveShape(shapeName);
             _rotateTransformMap.Remove(shapeName);
-        }
+        });
 
         public static Primitive GetLeft(Primitive shapeName)
         {
