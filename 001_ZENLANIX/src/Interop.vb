@@ -32,23 +32,25 @@ Partial Public Module Interop
     ''' </summary>
     Friend Function CreateHandleFor(ByVal Obj) As Microsoft.SmallBasic.Library.Primitive
         ' An object already in the registry gets its existing key back, so one instance never
-        ' holds two OBJ handles.
-        Dim EX = DicContainsValue(_Dic, Obj)
-        If EX.Value Then Return EX.Key
-        Select Case Obj.GetType.FullName
-            Case GetType(String).FullName
-                Return "STR://" & Obj.ToString
-            Case GetType(Integer).FullName, GetType(Int16).FullName
-                Return "INT://" & Obj.ToString
-            Case GetType(Single).FullName, GetType(Double).FullName
-                Return "DBL://" & Obj.ToString
-            Case GetType(Boolean).FullName
-                Return "BOO://" & Obj.ToString
-        End Select
+        ' holds two OBJ handles. The counter's lock also keeps other threads out of _Dic meanwhile.
+        SyncLock _LastHandleLocking
+            Dim EX = DicContainsValue(_Dic, Obj)
+            If EX.Value Then Return EX.Key
+            Select Case Obj.GetType.FullName
+                Case GetType(String).FullName
+                    Return "STR://" & Obj.ToString
+                Case GetType(Integer).FullName, GetType(Int16).FullName
+                    Return "INT://" & Obj.ToString
+                Case GetType(Single).FullName, GetType(Double).FullName
+                    Return "DBL://" & Obj.ToString
+                Case GetType(Boolean).FullName
+                    Return "BOO://" & Obj.ToString
+            End Select
 
-        Dim newNObj As Microsoft.SmallBasic.Library.Primitive = CreateHandle().ToString()
-        _Dic(newNObj) = Obj
-        Return newNObj
+            Dim newNObj As Microsoft.SmallBasic.Library.Primitive = CreateHandle().ToString()
+            _Dic(newNObj) = Obj
+            Return newNObj
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -62,7 +64,9 @@ Partial Public Module Interop
         Dim value As String = H.ToString()
         ' The full handle, prefix included, is the _Dic key.
         If value.StartsWith("OBJ://") Then
-            Return _Dic(H)
+            SyncLock _LastHandleLocking
+                Return _Dic(H)
+            End SyncLock
         End If
         If value.StartsWith("IMG://") Then
             Return SavedImage(value.Substring(6))
@@ -231,7 +235,9 @@ Partial Public Module Interop
         On Error Resume Next
         ' Removing drops only the registry's reference, and an unknown handle is ignored. If the
         ' object is wrapped again, it gets a new number.
-        _Dic.Remove(H)
+        SyncLock _LastHandleLocking
+            _Dic.Remove(H)
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -240,7 +246,9 @@ Partial Public Module Interop
     Public Sub ReleaseAllObjects()
         On Error Resume Next
         ' Clears every OBJ handle but not the counter, so later handles keep counting upward.
-        _Dic.Clear()
+        SyncLock _LastHandleLocking
+            _Dic.Clear()
+        End SyncLock
     End Sub
 
 

@@ -42,6 +42,21 @@ Module InteropTests
             ZENLANIX.Interop.ReleaseObject(Builder)
             Assert.Equal(Before, CInt(ZENLANIX.Interop.InteropObjectsAmount))
             Assert.Equal("", CStr(ZENLANIX.Interop.ToString(Builder)))
+            ' Objects wrapped and released on another thread meanwhile do not disturb the ones wrapped here.
+            Dim Other As New Threading.Thread(Sub()
+                                                  For i = 1 To 2000
+                                                      ZENLANIX.Interop.ReleaseObject(ZENLANIX.Interop.CreateObject("System.Object", ""))
+                                                  Next
+                                              End Sub)
+            Other.Start()
+            Dim Kept As New List(Of String)
+            For i = 1 To 2000
+                Kept.Add(ZENLANIX.Interop.CreateObject("System.Object", ""))
+            Next
+            Other.Join()
+            Assert.DoesNotContain("", Kept)
+            Assert.Equal(Before + 2000, CInt(ZENLANIX.Interop.InteropObjectsAmount))
+            Kept.ForEach(Sub(H) ZENLANIX.Interop.ReleaseObject(H))
         End Sub)
 
         Check("Interop's To... conversions and how plain text is read", Sub()
