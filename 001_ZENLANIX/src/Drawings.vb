@@ -45,14 +45,14 @@ Public Module Drawings
     End Function
 
     Public Function GetColorFromRGBA(ByVal R As Primitive, ByVal G As Primitive, ByVal B As Primitive, ByVal AlphaOpacity As Primitive) As Primitive
-        ' Mod 256 wraps values above 255, so 300 becomes 44.
-        Dim _r As Byte = CByte(CInt(Val(R.ToString)) Mod 256)
-        Dim _g As Byte = CByte(CInt(Val(G.ToString)) Mod 256)
-        Dim _b As Byte = CByte(CInt(Val(B.ToString)) Mod 256)
-        Dim _a As Byte = CByte(CInt(Val(AlphaOpacity.ToString)) Mod 256)
-        ' Builds "#" followed by R, G, B and then A, each as two hex digits. For example, 255, 0,
-        ' 128, 64 gives "#FF008040".
-        Dim clr As String = ("#" & (Hex(_r).PadLeft(2, "0"c) & (Hex(_g).PadLeft(2, "0"c) & (Hex(_b).PadLeft(2, "0"c) & Hex(_a).PadLeft(2, "0"c)))))
+        ' Values wrap modulo 256, so 300 becomes 44 and -1 becomes 255.
+        Dim _r As Byte = CByte((CInt(Val(R.ToString)) Mod 256 + 256) Mod 256)
+        Dim _g As Byte = CByte((CInt(Val(G.ToString)) Mod 256 + 256) Mod 256)
+        Dim _b As Byte = CByte((CInt(Val(B.ToString)) Mod 256 + 256) Mod 256)
+        Dim _a As Byte = CByte((CInt(Val(AlphaOpacity.ToString)) Mod 256 + 256) Mod 256)
+        ' Builds "#" followed by A, R, G and then B, each as two hex digits, the order in which
+        ' colour strings are read. For example, 255, 0, 128, 64 gives "#40FF0080".
+        Dim clr As String = ("#" & (Hex(_a).PadLeft(2, "0"c) & (Hex(_r).PadLeft(2, "0"c) & (Hex(_g).PadLeft(2, "0"c) & Hex(_b).PadLeft(2, "0"c)))))
         Return clr
     End Function
 
