@@ -37,10 +37,10 @@ Public Module Clipboard
         CopiedText = value
     End Sub
     Private Sub ReturnText()
-        _Text = My.Computer.Clipboard.GetText(TextDataFormat.Text)
+        _Text = My.Computer.Clipboard.GetText(TextDataFormat.UnicodeText)
     End Sub
     Private Sub ModifyText()
-        My.Computer.Clipboard.SetText(_NewText, TextDataFormat.Text)
+        My.Computer.Clipboard.SetText(_NewText, TextDataFormat.UnicodeText)
     End Sub
     'Copied Image
     Private MS As IO.Stream
