@@ -17,7 +17,8 @@ Module PhysX
             t.S = New SmallBasicCallback(AddressOf PhysXTimer)
             t.Times = -1
             t.TimeToWait = 100
-            t.Start()
+            ' The timer runs on its own thread, as SmallBasic.SetInterval's do, so this call returns.
+            SmallBasic.SetInterval2(t.S, t.TimeToWait, t.Times)
         End If
     End Sub
 
@@ -33,7 +34,7 @@ Module PhysX
                 ' Tested after the move, so a control can end a tick past an edge.
                 If Controls.GetBottom(Ctrl) > GraphicsWindow.Height OrElse Controls.GetTop(Ctrl) < 0 OrElse Controls.GetLeft(Ctrl) < 0 OrElse Controls.GetRight(Ctrl) > GraphicsWindow.Width Then
                     .SpeedX = -.SpeedX
-                    .SpeedY = .SpeedY
+                    .SpeedY = -.SpeedY
                 End If
             End With
         Next
