@@ -886,7 +886,7 @@ Public Module Controls
             Dim themeUri As Uri = Nothing
             Select Case Name
                 Case "Vista"
-                    themeUri = New Uri("PresentationFramework.Aero;V3.0.0.0;31bf3856ad364e35;component\\themes/aero.normalcolor.xaml", UriKind.Relative)
+                    themeUri = New Uri("PresentationFramework.Aero;V3.0.0.0;31bf3856ad364e35;component/themes/aero.normalcolor.xaml", UriKind.Relative)
                     Exit Select
                 Case "XP"
                     ' "XP" and "XPBlue" load the same resource.
