@@ -22,6 +22,9 @@ Public Module DataFile
 
     'Global
     Public Function CloseDataFile(DataFileID As Primitive) As Primitive
+        ' An unknown or already closed ID has nothing to close.
+        If Files.ElementAtOrDefault(DataFileID) Is Nothing Then _
+            Return Nothing
         Files(DataFileID).Close()
         ' Set to Nothing rather than removed so later IDs keep their index.
         Files(DataFileID) = Nothing

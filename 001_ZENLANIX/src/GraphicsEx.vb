@@ -22,9 +22,11 @@ Module Shapes_Internal
     Public Function GetBitmapSource(Src As Primitive) As BitmapSource
         ' A saved clipboard image under this key wins over a file at the same path.
         If Clipboard.savedImages.ContainsKey(Src) Then Return CType(Clipboard.savedImages(Src), BitmapSource)
-        ' Image.FromFile throws if the file is missing or is not an image.
-        Dim OldImage As Image = Image.FromFile(Src)
-        Return GetBitmapSourceFromLegacyImage(OldImage)
+        ' Image.FromFile throws if the file is missing or is not an image. The image is disposed
+        ' once copied, so the file is not left locked.
+        Using OldImage As Image = Image.FromFile(Src)
+            Return GetBitmapSourceFromLegacyImage(OldImage)
+        End Using
     End Function
     ' also 13/1/15
     Public Function GetBitmapSourceFromLegacyImage(II As Image) As BitmapSource

@@ -232,10 +232,11 @@ Public Module Instances
 				' send a second.
 				Dim p = False
 				Try
-					Dim Line As String = Reader.ReadLine.Replace("%START%13%10%END", vbCrLf)
+					Dim Line As String = Reader.ReadLine
 					If Line Is Nothing Then
 						Continue While
 					End If
+					Line = Line.Replace("%START%13%10%END", vbCrLf)
 					' Every command tag is exactly six characters including its colon; a shorter
 					' line throws and is answered with an empty line.
 					Dim cmd As String = Line.Substring(0, 6)
@@ -296,6 +297,12 @@ Public Module Instances
 
 
 			End While
+			' The peer has exited: its pipes are closed and its entry dropped.
+			Pipe.Dispose()
+			SyncLock Pipes
+				Pipes(ToProcess.Id).Pipe.Dispose()
+				Pipes.Remove(ToProcess.Id)
+			End SyncLock
 
 		Catch
 
@@ -335,8 +342,11 @@ Public Module Instances
 		Loop
 		Debug.Log(16.1)
 		Dim Wrapper As New PipeWrapper(ToPipe)
-		' Keyed by the peer's process id, which is the instance value callers pass.
-		Pipes.Add(ToProcess.Id, Wrapper)
+		' Keyed by the peer's process id, which is the instance value callers pass. Writer threads
+		' of several instances may add at once.
+		SyncLock Pipes
+			Pipes.Add(ToProcess.Id, Wrapper)
+		End SyncLock
 		Debug.Log(16.2)
 	End Sub
 	Friend Function SendMessage(ToProcessID As Integer, Message As String) As String

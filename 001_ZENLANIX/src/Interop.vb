@@ -103,9 +103,9 @@ Partial Public Module Interop
         Dim TryVal As Double = Val(value)
         If TryVal.ToString = value Then
             TryVal = Val(value)
-            ' Whole numbers come back as Integer. One outside Integer range, such as 3000000000,
-            ' makes CInt throw, and the handler returns Nothing.
-            If CInt(TryVal) = TryVal Then Return CInt(TryVal)
+            ' Whole numbers within Integer range come back as Integer; one outside it, such as
+            ' 3000000000, stays a Double.
+            If TryVal >= Integer.MinValue AndAlso TryVal <= Integer.MaxValue AndAlso CInt(TryVal) = TryVal Then Return CInt(TryVal)
             Return TryVal
         End If
 

@@ -232,11 +232,14 @@ Public Module SmallBasic
     Dim ThreadStart As New ThreadStart
     ThreadStart.S = CreateDelegateForSub(SubName)
     Dim NewThread = New System.Threading.Thread(AddressOf ThreadStart.Start)
-    ' The count is read before Add, so the returned id equals the thread's index in _Asyncs. Ids
-    ' are never reused.
-    Dim Index = _Asyncs.Count
-    ThreadStart.TID = Index
-    _Asyncs.Add(NewThread)
+    ' The count is read before Add, under a lock against other threads' calls, so the returned id
+    ' equals the thread's index in _Asyncs. Ids are never reused.
+    Dim Index As Integer
+    SyncLock _Asyncs
+      Index = _Asyncs.Count
+      ThreadStart.TID = Index
+      _Asyncs.Add(NewThread)
+    End SyncLock
     NewThread.Start()
     Return Index
   End Function
@@ -281,9 +284,12 @@ Public Module SmallBasic
     ThreadStart.Times = 1
     ThreadStart.TimeToWait = Time
     Dim NewThread = New System.Threading.Thread(AddressOf ThreadStart.Start)
-    Dim Index = _Asyncs.Count
-    ThreadStart.TID = Index
-    _Asyncs.Add(NewThread)
+    Dim Index As Integer
+    SyncLock _Asyncs
+      Index = _Asyncs.Count
+      ThreadStart.TID = Index
+      _Asyncs.Add(NewThread)
+    End SyncLock
     NewThread.Start()
     Return Index
   End Function
@@ -294,9 +300,12 @@ Public Module SmallBasic
     ThreadStart.Times = MaxIteration
     ThreadStart.TimeToWait = Time
     Dim NewThread = New System.Threading.Thread(AddressOf ThreadStart.Start)
-    Dim Index = _Asyncs.Count
-    ThreadStart.TID = Index
-    _Asyncs.Add(NewThread)
+    Dim Index As Integer
+    SyncLock _Asyncs
+      Index = _Asyncs.Count
+      ThreadStart.TID = Index
+      _Asyncs.Add(NewThread)
+    End SyncLock
     NewThread.Start()
     Return Index
   End Function
@@ -307,9 +316,12 @@ Public Module SmallBasic
     ThreadStart.Times = MaxIteration
     ThreadStart.TimeToWait = Time
     Dim NewThread = New System.Threading.Thread(AddressOf ThreadStart.Start)
-    Dim Index = _Asyncs.Count
-    ThreadStart.TID = Index
-    _Asyncs.Add(NewThread)
+    Dim Index As Integer
+    SyncLock _Asyncs
+      Index = _Asyncs.Count
+      ThreadStart.TID = Index
+      _Asyncs.Add(NewThread)
+    End SyncLock
     NewThread.Start()
     Return Index
   End Function
