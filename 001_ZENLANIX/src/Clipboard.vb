@@ -90,6 +90,7 @@ Public Module Clipboard
             MS = New IO.MemoryStream
             ' Saved as PNG so the WPF decoder in CreateNewImage can read it back.
             Image.Save(MS, Imaging.ImageFormat.Png)
+            Image.Dispose()
             Exit Sub
         End If
 L0:

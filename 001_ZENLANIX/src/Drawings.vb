@@ -196,7 +196,9 @@ Public Module Drawings
         C = GetColor2(LineColor)
         ' The pen width is rounded with Math.Round's default to-even rule, so 2.6 gives 3 but 2.5
         ' gives 2.
-        G.DrawLine(New Pen(C, CSng(System.Math.Round(Val(CStr(Width))))), CInt(x0), CInt(y0), CInt(x1), CInt(y1))
+        Dim P As New Pen(C, CSng(System.Math.Round(Val(CStr(Width)))))
+        G.DrawLine(P, CInt(x0), CInt(y0), CInt(x1), CInt(y1))
+        P.Dispose() : G.Dispose()
     End Sub
 
     Public Sub DrawRectangle(ByVal GraphicsObject As Primitive, ByVal LineColor As Primitive, ByVal Width As Primitive, ByVal x0 As Primitive, ByVal y0 As Primitive, ByVal RectWidth As Primitive, ByVal RectHeight As Primitive)
@@ -205,7 +207,9 @@ Public Module Drawings
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
         C = GetColor2(LineColor)
-        G.DrawRectangle(New Pen(C, CSng(System.Math.Round(Val(CStr(Width))))), CInt(x0), CInt(y0), CInt(RectWidth), CInt(RectHeight))
+        Dim P As New Pen(C, CSng(System.Math.Round(Val(CStr(Width)))))
+        G.DrawRectangle(P, CInt(x0), CInt(y0), CInt(RectWidth), CInt(RectHeight))
+        P.Dispose() : G.Dispose()
     End Sub
 
     Public Sub DrawEllipse(ByVal GraphicsObject As Primitive, ByVal LineColor As Primitive, ByVal Width As Primitive, ByVal x0 As Primitive, ByVal y0 As Primitive, ByVal EllWidth As Primitive, ByVal EllHeight As Primitive)
@@ -214,7 +218,9 @@ Public Module Drawings
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
         C = GetColor2(LineColor)
-        G.DrawEllipse(New Pen(C, CSng(System.Math.Round(Val(CStr(Width))))), CInt(x0), CInt(y0), CInt(EllWidth), CInt(EllHeight))
+        Dim P As New Pen(C, CSng(System.Math.Round(Val(CStr(Width)))))
+        G.DrawEllipse(P, CInt(x0), CInt(y0), CInt(EllWidth), CInt(EllHeight))
+        P.Dispose() : G.Dispose()
     End Sub
 
     Public Sub FillRectangle(ByVal GraphicsObject As Primitive, ByVal LineColor As Primitive, ByVal x0 As Primitive, ByVal y0 As Primitive, ByVal RectWidth As Primitive, ByVal RectHeight As Primitive)
@@ -223,7 +229,9 @@ Public Module Drawings
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
         C = GetColor2(LineColor)
-        G.FillRectangle(New SolidBrush(C), CInt(x0), CInt(y0), CInt(RectWidth), CInt(RectHeight))
+        Dim SB As New SolidBrush(C)
+        G.FillRectangle(SB, CInt(x0), CInt(y0), CInt(RectWidth), CInt(RectHeight))
+        SB.Dispose() : G.Dispose()
     End Sub
 
     Public Sub FillEllipse(ByVal GraphicsObject As Primitive, ByVal LineColor As Primitive, ByVal x0 As Primitive, ByVal y0 As Primitive, ByVal EllWidth As Primitive, ByVal EllHeight As Primitive)
@@ -232,7 +240,9 @@ Public Module Drawings
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
         C = GetColor2(LineColor)
-        G.FillEllipse(New SolidBrush(C), CInt(x0), CInt(y0), CInt(EllWidth), CInt(EllHeight))
+        Dim SB As New SolidBrush(C)
+        G.FillEllipse(SB, CInt(x0), CInt(y0), CInt(EllWidth), CInt(EllHeight))
+        SB.Dispose() : G.Dispose()
     End Sub
 
     Public Sub DrawCurve(ByVal GraphicsObject As Primitive, ByVal LineColor As Primitive, ByVal Width As Primitive, ByVal PointsArray As Primitive)
@@ -245,7 +255,9 @@ Public Module Drawings
         ' The width is rounded to even as in DrawLine, so 3.5 gives 4 and 4.5 gives 4.
         W = System.Math.Round(Val(CStr(Width)))
         pts = Interop.GetPtsFromPrimitve(PointsArray)
-        G.DrawCurve(New Pen(C, CSng(W)), pts.ToArray())
+        Dim P As New Pen(C, CSng(W))
+        G.DrawCurve(P, pts.ToArray())
+        P.Dispose() : G.Dispose()
     End Sub
 
     Public Sub DrawClosedCurve(ByVal GraphicsObject As Primitive, ByVal LineColor As Primitive, ByVal Width As Primitive, ByVal PointsArray As Primitive)
@@ -257,7 +269,9 @@ Public Module Drawings
         C = GetColor2(LineColor)
         W = System.Math.Round(Val(CStr(Width)))
         pts = Interop.GetPtsFromPrimitve(PointsArray)
-        G.DrawClosedCurve(New Pen(C, CSng(W)), pts.ToArray())
+        Dim P As New Pen(C, CSng(W))
+        G.DrawClosedCurve(P, pts.ToArray())
+        P.Dispose() : G.Dispose()
     End Sub
 
     Public Sub FillClosedCurve(ByVal GraphicsObject As Primitive, ByVal LineColor As Primitive, ByVal PointsArray As Primitive)
@@ -267,7 +281,9 @@ Public Module Drawings
         OptGraph(G)
         C = GetColor2(LineColor)
         pts = Interop.GetPtsFromPrimitve(PointsArray)
-        G.FillClosedCurve(New SolidBrush(C), pts.ToArray())
+        Dim SB As New SolidBrush(C)
+        G.FillClosedCurve(SB, pts.ToArray())
+        SB.Dispose() : G.Dispose()
     End Sub
 
     Public Function GenerateImage(ByVal GraphicsObject As Primitive) As Primitive
@@ -301,7 +317,9 @@ Public Module Drawings
             ' StartX = 10, source column 10 becomes column 0. Any part of the new bitmap the
             ' source does not cover stays transparent.
             G.DrawImageUnscaled(bm, CInt(-StartX), CInt(-StartY))
+            G.Dispose()
             BSRC = Shapes_Internal.GetBitmapSourceFromLegacyImage(bmp)
+            bmp.Dispose()
             Dim count As Integer
             ' Picks the lowest free "GImageN" name, so names freed by ReleaseImageFromImageList
             ' are reused. With GImage1 and GImage3 taken, the result is GImage2.
