@@ -961,7 +961,7 @@ internal sealed class _SmallBasicProgram
         Microsoft.SmallBasic.Library.GraphicsWindow.DrawText(10, (325 + ctbs), "Barva času přestávek    ::");
         Microsoft.SmallBasic.Library.GraphicsWindow.DrawText(10, (350 + ctbs), "Barva grafu přestávky 1 ::");
         Microsoft.SmallBasic.Library.GraphicsWindow.DrawText(10, (375 + ctbs), "Barva grafu přestávky 2 ::");
-        Microsoft.SmallBasic.Library.GraphicsWindow.DrawText(10, (400 + ctbs), "Barva času hodiny 2     ::");
+        Microsoft.SmallBasic.Library.GraphicsWindow.DrawText(10, (400 + ctbs), "Barva času hodiny 1     ::");
         Microsoft.SmallBasic.Library.GraphicsWindow.DrawText(10, (425 + ctbs), "Barva času hodiny 2     ::");
         Microsoft.SmallBasic.Library.GraphicsWindow.DrawText(10, (450 + ctbs), "Barva stínu             ::");
         Microsoft.SmallBasic.Library.GraphicsWindow.FontName = default_font;
@@ -1398,6 +1398,10 @@ internal sealed class _SmallBasicProgram
             // The new form image is loaded for the current lesson count, so every template must
             // supply form_<count>.png and separator.gif.
             rh_img = Microsoft.SmallBasic.Library.ImageList.LoadImage(tmpath + "form_" + vs + ".png");
+            // The new form image may be wider or narrower, so the strip and window widths follow it.
+            rhw = Microsoft.SmallBasic.Library.ImageList.GetWidthOfImage(rh_img);
+            gw = Microsoft.SmallBasic.Library.Math.Max(920, rhw);
+            Microsoft.SmallBasic.Library.GraphicsWindow.Width = gw;
             separ = Microsoft.SmallBasic.Library.ImageList.LoadImage(tmpath + "separator.gif");
             // The theme colours have changed, so the panel is redrawn before the strip.
             createctb();
