@@ -1,7 +1,7 @@
 // The Spawn example, written as a compiled Small Basic program would be:
 //   id = Process.Start(Program.Directory + "/wait.sh")
 //   list = Process.GetProcesses()
-//   found = Text.GetIndexOf(list, "=" + id + ";") > 0
+//   found = list[id] <> ""
 //   stopped = Process.Stop(id)
 using System;
 using Microsoft.SmallBasic.Library;
@@ -15,7 +15,7 @@ internal sealed class _SmallBasicProgram
         id = Spawn.Process.Start(Program.Directory + "/wait.sh");
         Console.WriteLine((string)("Process.Start answered " + id));
         list = Spawn.Process.GetProcesses();
-        found = Text.GetIndexOf(list, "=" + id + ";") > 0;
+        found = Primitive.GetArrayValue(list, id) != "";
         Console.WriteLine((string)("found in Process.GetProcesses: " + found));
         stopped = Spawn.Process.Stop(id);
         Console.WriteLine((string)("Process.Stop answered " + stopped));

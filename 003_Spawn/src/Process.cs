@@ -17,8 +17,9 @@ namespace Spawn
             // Let's make sure everything works
             try
             {
-                // Let's return the ID of the process
-                return System.Diagnostics.Process.Start(application).Id;
+                // Let's return the ID of the process, and release the handle that Start opened
+                using (System.Diagnostics.Process started = System.Diagnostics.Process.Start(application))
+                    return started.Id;
             }
             catch
             {
@@ -35,7 +36,8 @@ namespace Spawn
             try
             {
                 // This will stop the process
-                System.Diagnostics.Process.GetProcessById(ID).Kill();
+                using (System.Diagnostics.Process running = System.Diagnostics.Process.GetProcessById(ID))
+                    running.Kill();
                 // Let's return boolean
                 return "True";
             }
@@ -85,11 +87,11 @@ namespace Spawn
                         }
                 // Create an array and add the processes
                 string Data = "";
-                // Each pair is written as name=id followed by a semicolon, which is the text form
-                // of a Small Basic array, so two processes named a and b with IDs 12 and 7 give
-                // "a=12;b=7;".
+                // Each pair is written as id=name followed by a semicolon, which is the text form
+                // of a Small Basic array keyed by the unique IDs, so processes of the same name all
+                // stay: two processes named a and b with IDs 12 and 7 give "12=a;7=b;".
                 for (i = 0; i < Length; i++)
-                    Data = Data + Name[i] + "=" + ID[i] + ";";
+                    Data = Data + ID[i] + "=" + Name[i] + ";";
                 // This will return the array
                 return Data;
             }

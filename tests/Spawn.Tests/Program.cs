@@ -12,9 +12,9 @@ internal static class Program
 
     private static int Main()
     {
-        Run("Start gives an id that GetProcesses lists as name=id; Stop ends it", StartListStop);
+        Run("Start gives an id that GetProcesses lists as id=name, twins too; Stop ends it", StartListStop);
         Run("a failed Start gives -1 and a Stop of an unknown id False", FailedStartAndStop);
-        Run("the list is sorted by name and keeps each id beside its own name", ListSortedAndPaired);
+        Run("the list is sorted by name and keeps each name beside its own id", ListSortedAndPaired);
         Console.WriteLine($"{_passed} passed, {_failed} failed");
         return _failed == 0 ? 0 : 1;
     }
@@ -40,16 +40,21 @@ internal static class Program
 
     private static void StartListStop()
     {
-        Primitive id = Spawn.Process.Start(MakeWaitingScript());
+        string script = MakeWaitingScript();
+        Primitive id = Spawn.Process.Start(script);
         Assert.True(id > 0, "Start gave " + id);
         string name = SysProcess.GetProcessById(id).ProcessName;
+        // A second process of the same name is listed beside the first.
+        Primitive twin = Spawn.Process.Start(script);
 
         Primitive list = Spawn.Process.GetProcesses();
-        Assert.Contains(name + "=" + id + ";", (string)list);
-        Assert.Equal((string)id, Primitive.GetArrayValue(list, name));
+        Assert.Contains(id + "=" + name + ";", (string)list);
+        Assert.Equal(name, (string)Primitive.GetArrayValue(list, id));
+        Assert.Equal(name, (string)Primitive.GetArrayValue(list, twin));
 
         Assert.Equal("True", (string)Spawn.Process.Stop(id));
-        Assert.DoesNotContain("=" + id + ";", (string)WaitUntilGone(id));
+        Assert.Equal("True", (string)Spawn.Process.Stop(twin));
+        Assert.Equal("", (string)Primitive.GetArrayValue(WaitUntilGone(id), id));
     }
 
     private static Primitive WaitUntilGone(int id)
@@ -57,7 +62,7 @@ internal static class Program
         for (int i = 0; i < 50; i++)
         {
             Primitive list = Spawn.Process.GetProcesses();
-            if (!((string)list).Contains("=" + id + ";")) return list;
+            if (Primitive.GetArrayValue(list, id) == "") return list;
             System.Threading.Thread.Sleep(100);
         }
         return Spawn.Process.GetProcesses();
@@ -75,18 +80,18 @@ internal static class Program
         string text = Spawn.Process.GetProcesses();
         var after = SysProcess.GetProcesses().ToDictionary(p => p.Id, p => p.ProcessName);
         var pairs = text.Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries)
-            .Select(p => p.Split('=')).Select(p => new { Name = p[0], Id = int.Parse(p[1]) }).ToList();
+            .Select(p => p.Split('=')).Select(p => new { Id = int.Parse(p[0]), Name = p[1] }).ToList();
         Assert.True(pairs.Count > 1);
         for (int i = 1; i < pairs.Count; i++)
             Assert.True(string.Compare(pairs[i - 1].Name, pairs[i].Name) <= 0, pairs[i - 1].Name + " before " + pairs[i].Name);
 
         Primitive list = text;
-        foreach (var unique in pairs.GroupBy(p => p.Name).Where(g => g.Count() == 1).Select(g => g.First()))
+        foreach (var pair in pairs)
         {
-            Assert.Equal(unique.Id.ToString(), (string)Primitive.GetArrayValue(list, unique.Name));
+            Assert.Equal(pair.Name, (string)Primitive.GetArrayValue(list, pair.Id));
             // Only where the process kept its name (kernel workers rename themselves) and lived throughout.
-            if (before.TryGetValue(unique.Id, out string was) && after.TryGetValue(unique.Id, out string now) && was == now)
-                Assert.Equal(was, unique.Name);
+            if (before.TryGetValue(pair.Id, out string was) && after.TryGetValue(pair.Id, out string now) && was == now)
+                Assert.Equal(was, pair.Name);
         }
     }
 }
