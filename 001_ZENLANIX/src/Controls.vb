@@ -169,6 +169,8 @@ Public Module Controls
                 tmpImage = System.Drawing.Bitmap.FromFile(src)
                 Dim memStraem = New System.IO.MemoryStream
                 tmpImage.Save(memStraem, System.Drawing.Imaging.ImageFormat.Png)
+                ' Copied into memory, so the file is released at once.
+                tmpImage.Dispose()
 
                 ' Save leaves the stream positioned at its end. Without rewinding, the decoder
                 ' would start reading past the data.
