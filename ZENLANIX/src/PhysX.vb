@@ -18,7 +18,7 @@ Module PhysX
             t.Times = -1
             t.TimeToWait = 100
             ' The timer runs on its own thread, as SmallBasic.SetInterval's do, so this call returns.
-            SmallBasic.SetInterval2(t.S, t.TimeToWait, t.Times)
+            SmallBasic.SetIntervalForDelegate(t.S, t.TimeToWait, t.Times)
         End If
     End Sub
 

@@ -67,14 +67,14 @@ Public Module SmallBasic
   Friend ReadOnly Variables As New List(Of String)
   Friend ReadOnly Subs As New List(Of String)
   Friend BaseCode As String = ""
-  Friend ReadOnly Reg1 As New Regex("^\s*EndFor\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
-  Friend ReadOnly Reg2 As New Regex("^\s*EndIf\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
-  Friend ReadOnly Reg3 As New Regex("^\s*EndWhile\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
-  Friend ReadOnly Reg4 As New Regex("^\s*For ([a-z0-9_]*)\s*=", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+  Friend ReadOnly EndForPattern As New Regex("^\s*EndFor\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+  Friend ReadOnly EndIfPattern As New Regex("^\s*EndIf\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+  Friend ReadOnly EndWhilePattern As New Regex("^\s*EndWhile\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+  Friend ReadOnly ForPattern As New Regex("^\s*For ([a-z0-9_]*)\s*=", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
   ' The CR of a CR LF line break stays out of the assigned value.
-  Friend ReadOnly Reg5 As New Regex("^\s*([a-z0-9_]*)\[(.*)]\s*=\s*(.*?)\r?$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
-  Friend ReadOnly Reg6 As New Regex("([a-z0-9_]*)\[(.*)]", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
-  Private _OldOptions As StringCollection
+  Friend ReadOnly ArrayAssignmentPattern As New Regex("^\s*([a-z0-9_]*)\[(.*)]\s*=\s*(.*?)\r?$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+  Friend ReadOnly ArrayReadPattern As New Regex("([a-z0-9_]*)\[(.*)]", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+  Private _ReferencedAssemblies As StringCollection
   Private ReadOnly _Asyncs As New List(Of Threading.Thread)
   Private ReadOnly _Subs As New Dictionary(Of String, MethodInfo)
   Friend CurrentEvent As String
@@ -124,14 +124,14 @@ Public Module SmallBasic
   ''' become a GetArrayValue call. The result is "a = Primitive.SetArrayValue(5, a, 1)".
   ''' </summary>
   Friend Function SB2VB(ByVal SB As String) As String
-    SB = Reg1.Replace(SB, "Next")
-    SB = Reg2.Replace(SB, "End If")
-    SB = Reg3.Replace(SB, "End While")
-    SB = Reg4.Replace(SB, "For $1 as Double = ")
-    SB = Reg5.Replace(SB, "$1 = Primitive.SetArrayValue($3, $1, $2)")
+    SB = EndForPattern.Replace(SB, "Next")
+    SB = EndIfPattern.Replace(SB, "End If")
+    SB = EndWhilePattern.Replace(SB, "End While")
+    SB = ForPattern.Replace(SB, "For $1 as Double = ")
+    SB = ArrayAssignmentPattern.Replace(SB, "$1 = Primitive.SetArrayValue($3, $1, $2)")
     ' Repeats until no "name[...]" text is left.
-    Do While Reg6.IsMatch(SB)
-      SB = Reg6.Replace(SB, "Primitive.GetArrayValue($1, $2)")
+    Do While ArrayReadPattern.IsMatch(SB)
+      SB = ArrayReadPattern.Replace(SB, "Primitive.GetArrayValue($1, $2)")
     Loop
     Return SB
   End Function
@@ -179,27 +179,27 @@ Public Module SmallBasic
   Private Sub AddAssemblies(ByVal options As CompilerParameters)
     ' The reference list is gathered on the first compile and reused afterwards. Assemblies that
     ' fail to load are skipped.
-    If _OldOptions Is Nothing Then
-      Dim Me_AsmName = Assembly.GetExecutingAssembly()
-      options.ReferencedAssemblies.Add(Me_AsmName.Location)
-      For Each CantByUsed In Me_AsmName.GetReferencedAssemblies()
+    If _ReferencedAssemblies Is Nothing Then
+      Dim ThisAssembly = Assembly.GetExecutingAssembly()
+      options.ReferencedAssemblies.Add(ThisAssembly.Location)
+      For Each Reference In ThisAssembly.GetReferencedAssemblies()
         Try
-          Dim Location = Assembly.Load(CantByUsed.FullName).Location
+          Dim Location = Assembly.Load(Reference.FullName).Location
           If Not options.ReferencedAssemblies.Contains(Location) Then options.ReferencedAssemblies.Add(Location)
         Catch
         End Try
       Next
-      For Each CantByUsed In Exe.GetReferencedAssemblies()
+      For Each Reference In Exe.GetReferencedAssemblies()
         Try
-          Dim Location = Assembly.Load(CantByUsed.FullName).Location
+          Dim Location = Assembly.Load(Reference.FullName).Location
           If Not options.ReferencedAssemblies.Contains(Location) Then options.ReferencedAssemblies.Add(Location)
         Catch
         End Try
       Next
-      _OldOptions = options.ReferencedAssemblies
+      _ReferencedAssemblies = options.ReferencedAssemblies
     Else
-      For Each Ass In _OldOptions
-        options.ReferencedAssemblies.Add(Ass)
+      For Each Location In _ReferencedAssemblies
+        options.ReferencedAssemblies.Add(Location)
       Next
     End If
   End Sub
@@ -310,7 +310,7 @@ Public Module SmallBasic
     Return Index
   End Function
 
-  Friend Function SetInterval2(ByVal Del As SmallBasicCallback, ByVal Time As Primitive, ByVal MaxIteration As Primitive) As Primitive
+  Friend Function SetIntervalForDelegate(ByVal Del As SmallBasicCallback, ByVal Time As Primitive, ByVal MaxIteration As Primitive) As Primitive
     Dim ThreadStart As New ThreadStart
     ThreadStart.S = Del
     ThreadStart.Times = MaxIteration
@@ -360,17 +360,17 @@ Public Module SmallBasic
 
   Public Function UnRegisterSubToEvent(ByVal EventName As Primitive, ByVal SubName As Primitive) As Primitive
     Try
-      Dim S2 = CStr(SubName)
-      Dim C As SmallBasicCallback = Nothing
-      Dim Dele = Events(EventName)
-      For Each I In Dele
+      Dim Name = CStr(SubName)
+      Dim Match As SmallBasicCallback = Nothing
+      Dim Handlers = Events(EventName)
+      For Each Handler In Handlers
         ' Unlike GetSubFromName, this name match is case-sensitive, and only the first match is
         ' removed. With no match it still returns "True".
-        If I.Method.Name = S2 Then
-          C = I : Exit For
+        If Handler.Method.Name = Name Then
+          Match = Handler : Exit For
         End If
       Next
-      Dele.Remove(C)
+      Handlers.Remove(Match)
       Return "True"
     Catch ex As Exception
       Return "False"
