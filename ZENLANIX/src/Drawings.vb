@@ -21,10 +21,9 @@ Public Module Drawings
     ''' <summary>
     ''' Converts the WPF colour to a GDI+ colour and keeps its alpha.
     ''' </summary>
-    Private Function GetColor2(ByVal LineColor As Primitive) As System.Drawing.Color
+    Private Function GetDrawingColor(ByVal LineColor As Primitive) As System.Drawing.Color
         Dim MWColor = GetColor(LineColor)
-        Dim DColor = System.Drawing.Color.FromArgb(MWColor.A, MWColor.R, MWColor.G, MWColor.B)
-        Return DColor
+        Return System.Drawing.Color.FromArgb(MWColor.A, MWColor.R, MWColor.G, MWColor.B)
     End Function
 
     ''' <summary>
@@ -32,8 +31,7 @@ Public Module Drawings
     ''' GraphicsWindow does.
     ''' </summary>
     Private Function GetColor(ByVal Color As Primitive) As System.Windows.Media.Color
-        Dim o = Shapes_Internal.CallGWinSubInternal("GetColorFromString", CStr(Color))
-        Return CType(o, System.Windows.Media.Color)
+        Return CType(Shapes_Internal.CallGWinSubInternal("GetColorFromString", CStr(Color)), System.Windows.Media.Color)
     End Function
 
     Public Function GetRandomColor() As Primitive
@@ -52,8 +50,7 @@ Public Module Drawings
         Dim _a As Byte = CByte((CInt(Val(AlphaOpacity.ToString)) Mod 256 + 256) Mod 256)
         ' Builds "#" followed by A, R, G and then B, each as two hex digits, the order in which
         ' colour strings are read. For example, 255, 0, 128, 64 gives "#40FF0080".
-        Dim clr As String = ("#" & (Hex(_a).PadLeft(2, "0"c) & (Hex(_r).PadLeft(2, "0"c) & (Hex(_g).PadLeft(2, "0"c) & Hex(_b).PadLeft(2, "0"c)))))
-        Return clr
+        Return "#" & Hex(_a).PadLeft(2, "0"c) & Hex(_r).PadLeft(2, "0"c) & Hex(_g).PadLeft(2, "0"c) & Hex(_b).PadLeft(2, "0"c)
     End Function
 
     Public Function GetRedOfColor(ByVal Color As Primitive) As Primitive
@@ -84,9 +81,7 @@ Public Module Drawings
     Public Function MakeLighterOrDarker(ByVal Color As Primitive, ByVal Coeff As Primitive) As Primitive
         Try
             Dim R As Primitive, G As Primitive, B As Primitive
-            Dim D As Double
             Dim C = GetColor(Color)
-            D = Val(CStr(Coeff))
             ' Each channel becomes Coeff * (channel + 1), capped at 255. Coeff above 1 lightens
             ' and below 1 darkens. For example, 100 with Coeff 1.5 gives 151.5. The +1 lets a zero
             ' channel still change: 0 with Coeff 2 gives 2.
@@ -193,7 +188,7 @@ Public Module Drawings
         Dim G As Graphics, C As System.Drawing.Color
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
-        C = GetColor2(LineColor)
+        C = GetDrawingColor(LineColor)
         ' The pen width is rounded with Math.Round's default to-even rule, so 2.6 gives 3 but 2.5
         ' gives 2.
         Dim P As New Pen(C, CSng(System.Math.Round(Val(CStr(Width)))))
@@ -206,7 +201,7 @@ Public Module Drawings
         Dim G As Graphics, C As System.Drawing.Color
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
-        C = GetColor2(LineColor)
+        C = GetDrawingColor(LineColor)
         Dim P As New Pen(C, CSng(System.Math.Round(Val(CStr(Width)))))
         G.DrawRectangle(P, CInt(x0), CInt(y0), CInt(RectWidth), CInt(RectHeight))
         P.Dispose() : G.Dispose()
@@ -217,7 +212,7 @@ Public Module Drawings
         Dim G As Graphics, C As System.Drawing.Color
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
-        C = GetColor2(LineColor)
+        C = GetDrawingColor(LineColor)
         Dim P As New Pen(C, CSng(System.Math.Round(Val(CStr(Width)))))
         G.DrawEllipse(P, CInt(x0), CInt(y0), CInt(EllWidth), CInt(EllHeight))
         P.Dispose() : G.Dispose()
@@ -228,7 +223,7 @@ Public Module Drawings
         Dim G As Graphics, C As System.Drawing.Color
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
-        C = GetColor2(LineColor)
+        C = GetDrawingColor(LineColor)
         Dim SB As New SolidBrush(C)
         G.FillRectangle(SB, CInt(x0), CInt(y0), CInt(RectWidth), CInt(RectHeight))
         SB.Dispose() : G.Dispose()
@@ -239,7 +234,7 @@ Public Module Drawings
         Dim G As Graphics, C As System.Drawing.Color
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
-        C = GetColor2(LineColor)
+        C = GetDrawingColor(LineColor)
         Dim SB As New SolidBrush(C)
         G.FillEllipse(SB, CInt(x0), CInt(y0), CInt(EllWidth), CInt(EllHeight))
         SB.Dispose() : G.Dispose()
@@ -251,7 +246,7 @@ Public Module Drawings
         Dim pts As List(Of PointF)
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
-        C = GetColor2(LineColor)
+        C = GetDrawingColor(LineColor)
         ' The width is rounded to even as in DrawLine, so 3.5 gives 4 and 4.5 gives 4.
         W = System.Math.Round(Val(CStr(Width)))
         pts = Interop.GetPtsFromPrimitve(PointsArray)
@@ -266,7 +261,7 @@ Public Module Drawings
         Dim pts As List(Of PointF)
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
-        C = GetColor2(LineColor)
+        C = GetDrawingColor(LineColor)
         W = System.Math.Round(Val(CStr(Width)))
         pts = Interop.GetPtsFromPrimitve(PointsArray)
         Dim P As New Pen(C, CSng(W))
@@ -279,7 +274,7 @@ Public Module Drawings
         Dim G As Graphics, C As System.Drawing.Color, pts As List(Of PointF)
         G = Graphics.FromImage(Interop.ValueOf(GraphicsObject))
         OptGraph(G)
-        C = GetColor2(LineColor)
+        C = GetDrawingColor(LineColor)
         pts = Interop.GetPtsFromPrimitve(PointsArray)
         Dim SB As New SolidBrush(C)
         G.FillClosedCurve(SB, pts.ToArray())
