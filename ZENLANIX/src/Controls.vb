@@ -403,7 +403,7 @@ Public Module Controls
     End Function
     Private Function RegisterEventInternal(Shape As FrameworkElement, EventName As String, Handler As Windows.RoutedEventHandler) As Primitive
         Try
-            Dim t As Type = CType(Shape.GetType(), Type)
+            Dim t As Type = Shape.GetType()
             ' Event names are the public static routed-event field names, matched without regard
             ' to case, so "mousedownevent" finds UIElement.MouseDownEvent. UIElement is searched
             ' first. The loop below then walks from the element's own type up through its base
@@ -414,8 +414,8 @@ Public Module Controls
                 ' found, field stays Nothing, GetValue below throws, and the function returns
                 ' "False".
                 Do
-                    field = CType(t.GetField(EventName, BindingFlags.[Static] Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.FlattenHierarchy), FieldInfo)
-                    t = CType(t.BaseType, Type)
+                    field = t.GetField(EventName, BindingFlags.[Static] Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.IgnoreCase Or System.Reflection.BindingFlags.FlattenHierarchy)
+                    t = t.BaseType
                 Loop While Not (field IsNot Nothing OrElse t Is Nothing)
             End If
             ' Passing True for handledEventsToo makes the sub run even when the control has

@@ -48,8 +48,7 @@ Module Shapes_Internal
         encoder.Save(MS)
         MS.Position = 0
         ' GDI+ needs the source stream kept open for the image's lifetime, so MS is not disposed.
-        Dim Image = System.Drawing.Image.FromStream(MS)
-        Return Image
+        Return System.Drawing.Image.FromStream(MS)
     End Function
 
     ' also 13/1/15

@@ -354,8 +354,7 @@ Public Module Instances
 		' CR LF pairs are swapped for a marker so a multi-line value travels as a single line; the
 		' reader swaps them back.
 		Call Wrapper.Writer.WriteLine(Message.Replace(vbCrLf, "%START%13%10%END"))
-		Dim Line As String = Wrapper.Reader.ReadLine.Replace("%START%13%10%END", vbCrLf)
-		Return Line
+		Return Wrapper.Reader.ReadLine.Replace("%START%13%10%END", vbCrLf)
 	End Function
 	Private Sub WaitForParent()
 		Debug.Log(17)

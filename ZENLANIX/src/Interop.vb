@@ -390,14 +390,12 @@ Partial Public Module Interop
                 ' An indexed property is tried first with the given arguments. If none matches, P
                 ' is Nothing, and the throw falls through to a public field of the same name,
                 ' which ignores the arguments. If both fail, Nothing is returned.
-                Dim P = (T.GetProperty(PropertyName, Types))
-                Dim V = CreateHandleFor(P.GetValue(O, Args))
-                Return V
+                Dim P = T.GetProperty(PropertyName, Types)
+                Return CreateHandleFor(P.GetValue(O, Args))
             Catch
                 Try
-                    Dim F = (T.GetField(PropertyName))
-                    Dim V = CreateHandleFor(F.GetValue(O))
-                    Return V
+                    Dim F = T.GetField(PropertyName)
+                    Return CreateHandleFor(F.GetValue(O))
                 Catch ex As Exception
                     Return Nothing
                 End Try
@@ -428,7 +426,7 @@ Partial Public Module Interop
                 End Try
             Next
             Try
-                Dim P = (T.GetProperty(PropertyName, Types))
+                Dim P = T.GetProperty(PropertyName, Types)
                 P.SetValue(O, ValueOf(NewValueH), Args)
                 Return True
             Catch

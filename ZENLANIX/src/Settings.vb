@@ -11,8 +11,7 @@ Public Module Settings
 
     Public ReadOnly Property SettingFile() As Primitive
         Get
-            Dim t As String = SF
-            Return t
+            Return SF
         End Get
     End Property
 
