@@ -165,22 +165,21 @@ Public Module Instances
 	Public Function Add(MainSub As Primitive, ArgsArrayName As Primitive) As Primitive
 		Debug.Log(5)
 		Dim Proc As Process = New Process
-		Dim MyPID As Integer = ThisProcessID
 		Dim MyInfo As ProcessStartInfo = New ProcessStartInfo With {
 			.FileName = System.Reflection.Assembly.GetEntryAssembly().Location,
-			.Arguments = "/main:" & MainSub.ToString & " /pid:" & MyPID
+			.Arguments = "/main:" & MainSub.ToString & " /pid:" & ThisProcessID
 		}
 		Proc.StartInfo = MyInfo
 
-		Dim MyPrimProc As Integer
+		Dim ChildID As Integer
 
 		Debug.Log(6)
 		Proc.Start()
 		Debug.Log(7)
 		' Proc.Id throws until the process is running, so retry until it yields an id.
-		Do While MyPrimProc = 0
+		Do While ChildID = 0
 			Try
-				MyPrimProc = Proc.Id
+				ChildID = Proc.Id
 			Catch
 
 				Threading.Thread.Sleep(333)
@@ -193,11 +192,11 @@ Public Module Instances
 		Debug.Log(10)
 
 		' Wait for the writer pipe so the returned id works at once with the other methods.
-		While Not Pipes.ContainsKey(MyPrimProc)
+		While Not Pipes.ContainsKey(ChildID)
 			Threading.Thread.Sleep(333)
 		End While
 
-		Return MyPrimProc
+		Return ChildID
 	End Function
 
 	Friend Sub OpenPipeReader(ToProcess As Process)
@@ -228,9 +227,9 @@ Public Module Instances
 			Debug.Log(14)
 			While Not ToProcess.HasExited
 				' Every request must get exactly one reply line, because SendMessage blocks until
-				' it reads one; p records that the reply was sent so the handler below does not
-				' send a second.
-				Dim p = False
+				' it reads one; Replied records that the reply was sent so the handler below does
+				' not send a second.
+				Dim Replied = False
 				Try
 					Dim Line As String = Reader.ReadLine
 					If Line Is Nothing Then
@@ -244,49 +243,49 @@ Public Module Instances
 						Case "CALL+:"
 							Call SmallBasic.AsyncCall(Line.Substring(6))
 							Call Writer.WriteLine()
-							p = True
+							Replied = True
 						Case "EVAL+:"
 							Try
 								Call SmallBasic.Eval(Line.Substring(6))
 							Catch
 							End Try
 							Call Writer.WriteLine()
-							p = True
+							Replied = True
 						Case "GET++:"
 							Call Writer.WriteLine(SmallBasic.GetVariable(Line.Substring(6)).ToString.Replace(vbCrLf, "%START%13%10%END"))
 						Case "SET++:"
 							' Split into at most two parts so commas in the value stay in it; the
 							' variable name must not contain a comma.
-							Dim sArr = Line.Substring(6).Split({","c}, 2)
-							Call SmallBasic.SetVariable(sArr(0), sArr(1))
+							Dim Parts = Line.Substring(6).Split({","c}, 2)
+							Call SmallBasic.SetVariable(Parts(0), Parts(1))
 							Call Writer.WriteLine()
-							p = True
+							Replied = True
 						Case "SETA+:"
 							' At most three parts, so commas are kept only in the value.
-							Dim sArr = Line.Substring(6).Split({","c}, 3)
-							Call Array.SetValue(sArr(0), sArr(1), sArr(2))
+							Dim Parts = Line.Substring(6).Split({","c}, 3)
+							Call Array.SetValue(Parts(0), Parts(1), Parts(2))
 							Call Writer.WriteLine()
-							p = True
+							Replied = True
 						Case "GETA+:"
-							Dim sArr = Line.Substring(6).Split({","c}, 2)
-							Call Writer.WriteLine(Array.GetValue(sArr(0), sArr(1)).ToString.Replace(vbCrLf, "%START%13%10%END"))
-							p = True
+							Dim Parts = Line.Substring(6).Split({","c}, 2)
+							Call Writer.WriteLine(Array.GetValue(Parts(0), Parts(1)).ToString.Replace(vbCrLf, "%START%13%10%END"))
+							Replied = True
 						Case "COUNT:"
-							Dim sArr = Line.Substring(6)
-							Call Writer.WriteLine(Array.GetItemCount(sArr).ToString)
-							p = True
+							Dim ArrayName = Line.Substring(6)
+							Call Writer.WriteLine(Array.GetItemCount(ArrayName).ToString)
+							Replied = True
 						Case "RAISE:"
-							Dim sArr = Line.Substring(6)
-							Call SmallBasic.RaiseEvent(sArr)
+							Dim EventName = Line.Substring(6)
+							Call SmallBasic.RaiseEvent(EventName)
 							Call Writer.WriteLine()
-							p = True
+							Replied = True
 						Case Else
 							Call Writer.WriteLine()
-							p = True
+							Replied = True
 					End Select
 
 				Catch ex As Exception
-					If Not p Then
+					If Not Replied Then
 						Try
 							Call Writer.WriteLine()
 						Catch
