@@ -59,13 +59,13 @@ Public Module Dialogs
   End Function
 
   Private Function AskForFileInternal(ByVal Filter As String) As Primitive
-    Dim t As New OpenFileDialog()
-    t.Filter = Filter
+    Dim Dialog As New OpenFileDialog()
+    Dialog.Filter = Filter
     ' Only FileName is read.
-    t.Multiselect = False
+    Dialog.Multiselect = False
     ' Any result other than OK, including closing the window, gives "".
-    If t.ShowDialog() = DialogResult.OK Then
-      _Result = t.FileName
+    If Dialog.ShowDialog() = DialogResult.OK Then
+      _Result = Dialog.FileName
     Else
       _Result = ""
     End If
@@ -99,10 +99,10 @@ Public Module Dialogs
   End Function
 
   Private Function AskForSaveLocationInternal(ByVal Filter As String) As Primitive
-    Dim t As New SaveFileDialog()
-    t.Filter = Filter
-    If t.ShowDialog() = DialogResult.OK Then
-      _Result = t.FileName
+    Dim Dialog As New SaveFileDialog()
+    Dialog.Filter = Filter
+    If Dialog.ShowDialog() = DialogResult.OK Then
+      _Result = Dialog.FileName
     Else
       _Result = ""
     End If
@@ -124,11 +124,11 @@ Public Module Dialogs
   End Function
 
   Private Function AskForDirectoryInternal() As Primitive
-    Dim t As New FolderBrowserDialog
+    Dim Dialog As New FolderBrowserDialog
     ' Browsing cannot go above the desktop.
-    t.RootFolder = Environment.SpecialFolder.Desktop
-    If t.ShowDialog() = DialogResult.OK Then
-      _Result = t.SelectedPath
+    Dialog.RootFolder = Environment.SpecialFolder.Desktop
+    If Dialog.ShowDialog() = DialogResult.OK Then
+      _Result = Dialog.SelectedPath
     Else
       _Result = ""
     End If
@@ -139,13 +139,13 @@ Public Module Dialogs
   ''' </summary>
   ''' <returns>color_RGB if the user select one, empty string otherwise</returns>
   Public Function AskForColor() As Primitive
-    Dim t As New ColorDialog()
-    t.AllowFullOpen = True
-    t.AnyColor = True
-    t.FullOpen = True
-    t.SolidColorOnly = True
-    If t.ShowDialog() = DialogResult.OK Then
-      Dim c As System.Drawing.Color = t.Color
+    Dim Dialog As New ColorDialog()
+    Dialog.AllowFullOpen = True
+    Dialog.AnyColor = True
+    Dialog.FullOpen = True
+    Dialog.SolidColorOnly = True
+    If Dialog.ShowDialog() = DialogResult.OK Then
+      Dim c As System.Drawing.Color = Dialog.Color
       ' Going through GraphicsWindow returns the colour in the format Small Basic uses. Alpha is
       ' dropped.
       Return GraphicsWindow.GetColorFromRGB(c.R.ToString(), c.G.ToString(), c.B.ToString())
@@ -159,14 +159,14 @@ Public Module Dialogs
   ''' </summary>
   ''' <returns>pfont if the user select one, empty string otherwise</returns>
   Public Function AskForFont() As Primitive
-    Dim t As New FontDialog()
-    t.FontMustExist = True
-    t.ShowColor = False
-    t.ShowEffects = False
-    t.ShowApply = False
+    Dim Dialog As New FontDialog()
+    Dialog.FontMustExist = True
+    Dialog.ShowColor = False
+    Dialog.ShowEffects = False
+    Dialog.ShowApply = False
 
-    If t.ShowDialog() = DialogResult.OK Then
-      Dim f As System.Drawing.Font = t.Font
+    If Dialog.ShowDialog() = DialogResult.OK Then
+      Dim f As System.Drawing.Font = Dialog.Font
       ' The format is "size|name". Math.Round rounds half to even, so 10.5 pt gives "10" and 11.5
       ' pt gives "12".
       Return CStr(Math.Round(f.SizeInPoints)) & "|" & f.Name
@@ -317,15 +317,15 @@ Public Module Dialogs
   End Function
 
   Private Function AskForLoginCredentialsInternal() As Primitive
-    Dim t As New LoginForm
-    t.Text = T_LoginDialogTitle
-    t.UsernameLabel.Text = T_LoginDialogUserName
-    t.PasswordLabel.Text = T_LoginDialogPassWord
+    Dim LoginDialog As New LoginForm
+    LoginDialog.Text = T_LoginDialogTitle
+    LoginDialog.UsernameLabel.Text = T_LoginDialogUserName
+    LoginDialog.PasswordLabel.Text = T_LoginDialogPassWord
 
-    t.ShowDialog(New Shim(Shapes_Internal.GetGWinInternal("_window")))
+    LoginDialog.ShowDialog(New Shim(Shapes_Internal.GetGWinInternal("_window")))
     ' Colons are removed from both fields so the single ":" stays the separator, e.g. "a:b" and
     ' "c" give "ab:c". Empty fields give ":".
-    Return t.UsernameTextBox.Text.Replace(":", "") & ":" & t.PasswordTextBox.Text.Replace(":", "")
+    Return LoginDialog.UsernameTextBox.Text.Replace(":", "") & ":" & LoginDialog.PasswordTextBox.Text.Replace(":", "")
   End Function
 
 
