@@ -29,11 +29,11 @@ Module Shapes_Internal
         End Using
     End Function
     ' also 13/1/15
-    Public Function GetBitmapSourceFromLegacyImage(II As Image) As BitmapSource
+    Public Function GetBitmapSourceFromLegacyImage(LegacyImage As Image) As BitmapSource
         Dim MS As New IO.MemoryStream
         ' Saving as PNG bytes bridges GDI+ to WPF. The position must be reset to 0 or the decoder
         ' reads from the end of the stream.
-        II.Save(MS, ImageFormat.Png)
+        LegacyImage.Save(MS, ImageFormat.Png)
         MS.Position = 0
         ' MS is not disposed, because the returned frame comes from a decoder built over it.
         Dim decoder = New PngBitmapDecoder(MS, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)

@@ -3,51 +3,51 @@ Imports System.Text
 
 <SmallBasicType()> _
 Public Module Settings
-    Private F As Dictionary(Of String, String)
+    Private Values As Dictionary(Of String, String)
     ''' <summary>
     ''' Stored beside the program: Prog.exe keeps its settings in Prog.exe.sbsettings.
     ''' </summary>
-    Private SF As String = Reflection.Assembly.GetEntryAssembly.Location & ".sbsettings"
+    Private SettingFilePath As String = Reflection.Assembly.GetEntryAssembly.Location & ".sbsettings"
 
     Public ReadOnly Property SettingFile() As Primitive
         Get
-            Return SF
+            Return SettingFilePath
         End Get
     End Property
 
 
     Sub New()
-        f = LoadSettingFile()
+        Values = LoadSettingFile()
     End Sub
 
     Private Function LoadSettingFile() As Dictionary(Of String, String)
         Try
             ' Created before reading, so a missing or unreadable file leaves an empty set.
-            F = New Dictionary(Of String, String)
-            Dim SL() As String = My.Computer.FileSystem.ReadAllText(SettingFile).Split(New String() {Chr(13), Chr(10)}, StringSplitOptions.RemoveEmptyEntries)
-            For Each V As String In SL
+            Values = New Dictionary(Of String, String)
+            Dim Lines() As String = My.Computer.FileSystem.ReadAllText(SettingFile).Split(New String() {Chr(13), Chr(10)}, StringSplitOptions.RemoveEmptyEntries)
+            For Each V As String In Lines
                 Try
                     ' Both sides are escaped, so one "=" splits them; lines without it or with a
                     ' repeated key are skipped.
                     Dim t() As String = V.Split("=")
-                    F.Add(Uri.UnescapeDataString(t(0)), Uri.UnescapeDataString(t(1)))
+                    Values.Add(Uri.UnescapeDataString(t(0)), Uri.UnescapeDataString(t(1)))
                 Catch
                 End Try
             Next
-            Return F
+            Return Values
         Catch
-            Return F
+            Return Values
         End Try
     End Function
 
     Private Function SaveSettingFile() As Primitive
         Try
-            Dim SBI As New StringBuilder
-            For Each V As String In F.Keys
+            Dim Content As New StringBuilder
+            For Each V As String In Values.Keys
                 ' Escaping keeps "=" and line breaks out of the text, e.g. "a=b" becomes "a%3Db".
-                SBI.AppendLine(Uri.EscapeDataString(v) & "=" & Uri.EscapeDataString(F(v)))
+                Content.AppendLine(Uri.EscapeDataString(v) & "=" & Uri.EscapeDataString(Values(v)))
             Next
-            My.Computer.FileSystem.WriteAllText(SettingFile, SBI.ToString, False)
+            My.Computer.FileSystem.WriteAllText(SettingFile, Content.ToString, False)
             Return "True"
         Catch ex As Exception
             Return "False"
@@ -56,7 +56,7 @@ Public Module Settings
 
     Public Function [Get](ByVal PropertyName As Primitive) As Primitive
         Try
-            If F.ContainsKey(PropertyName) Then Return F(PropertyName)
+            If Values.ContainsKey(PropertyName) Then Return Values(PropertyName)
             Return ""
         Catch ex As Exception
             Return ""
@@ -67,11 +67,11 @@ Public Module Settings
         Try
             ' An empty value deletes the key, so Get returns "" for both.
             If StrValue.ToString = "" Then
-                F.Remove(PropertyName)
-            ElseIf F.ContainsKey(PropertyName) Then
-                F(PropertyName) = StrValue
+                Values.Remove(PropertyName)
+            ElseIf Values.ContainsKey(PropertyName) Then
+                Values(PropertyName) = StrValue
             Else
-                F.Add(PropertyName, StrValue)
+                Values.Add(PropertyName, StrValue)
             End If
             SaveSettingFile()
         Catch ex As Exception
@@ -79,7 +79,7 @@ Public Module Settings
     End Sub
 
     Public Sub ClearAll()
-        F = New Dictionary(Of String, String)
+        Values = New Dictionary(Of String, String)
         SaveSettingFile()
     End Sub
 End Module
