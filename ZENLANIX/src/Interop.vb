@@ -23,9 +23,9 @@ Partial Public Module Interop
     End Function
 
     ''' <summary>
-    ''' Private PrimType
+    ''' Small Basic's Primitive type
     ''' </summary>
-    Private PType As Type = GetType(Microsoft.SmallBasic.Library.Primitive)
+    Private PrimitiveType As Type = GetType(Microsoft.SmallBasic.Library.Primitive)
 
     ''' <summary>
     ''' Create a new "Interop" for a given object
@@ -34,8 +34,8 @@ Partial Public Module Interop
         ' An object already in the registry gets its existing key back, so one instance never
         ' holds two OBJ handles. The counter's lock also keeps other threads out of _Dic meanwhile.
         SyncLock _LastHandleLocking
-            Dim EX = DicContainsValue(_Dic, Obj)
-            If EX.Value Then Return EX.Key
+            Dim Existing = DicContainsValue(_Dic, Obj)
+            If Existing.Value Then Return Existing.Key
             Select Case Obj.GetType.FullName
                 Case GetType(String).FullName
                     Return "STR://" & Obj.ToString
@@ -47,9 +47,9 @@ Partial Public Module Interop
                     Return "BOO://" & Obj.ToString
             End Select
 
-            Dim newNObj As Microsoft.SmallBasic.Library.Primitive = CreateHandle().ToString()
-            _Dic(newNObj) = Obj
-            Return newNObj
+            Dim Handle As Microsoft.SmallBasic.Library.Primitive = CreateHandle()
+            _Dic(Handle) = Obj
+            Return Handle
         End SyncLock
     End Function
 
@@ -124,7 +124,7 @@ Partial Public Module Interop
 
         ' Reads the non-public _arrayMap field of the Primitive by reflection, so this depends on
         ' the Small Basic library's internal layout.
-        Return PType.GetField("_arrayMap", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Array)
+        Return PrimitiveType.GetField("_arrayMap", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Array)
     End Function
 
 
@@ -157,12 +157,12 @@ Partial Public Module Interop
         For i = 0 To 32767
 
             If dic.ContainsKey(i) Then
-                Dim ElementArrt = dic(i)
-                Dim dc = GetDictionnaryFromPrimitive(ElementArrt)
+                Dim Element = dic(i)
+                Dim Coordinates = GetDictionnaryFromPrimitive(Element)
                 Dim ElX As Microsoft.SmallBasic.Library.Primitive = ""
                 Dim ElY As Microsoft.SmallBasic.Library.Primitive = ""
-                dc.TryGetValue("X", ElX)
-                dc.TryGetValue("Y", ElY)
+                Coordinates.TryGetValue("X", ElX)
+                Coordinates.TryGetValue("Y", ElY)
 
                 If ElX.ToString <> "" Then
                     Result.Add(New Drawing.PointF(Val(ElX.ToString), Val(ElY.ToString)))
