@@ -56,10 +56,10 @@ namespace Spawn
             try
             {
                 // This will get the length of the processes
-                System.Diagnostics.Process[] ALLP = System.Diagnostics.Process.GetProcesses();
+                System.Diagnostics.Process[] AllProcesses = System.Diagnostics.Process.GetProcesses();
                 // Length is the process count when the list is taken; if there are no processes,
                 // the result is an empty string.
-                int Length = ALLP.GetLength(0); 
+                int Length = AllProcesses.GetLength(0); 
                 // Create 2 arrays
                 string[] ID = new string[Length];
                 // Name[i] and ID[i] describe the same process at every index.
@@ -70,8 +70,8 @@ namespace Spawn
                 {
                     // The D format writes the ID as plain decimal digits with no separators, so it
                     // reads back as a number.
-                    ID[i] = System.String.Format("{0:D}", ALLP[i].Id);
-                    Name[i] = ALLP[i].ProcessName;
+                    ID[i] = System.String.Format("{0:D}", AllProcesses[i].Id);
+                    Name[i] = AllProcesses[i].ProcessName;
                 }
                 // Let's arange the arrays.
                 for (i = 0; i < (Length - 1); i++)
@@ -81,9 +81,9 @@ namespace Spawn
                         {
                             // ID and Name are swapped together so each ID stays paired with its
                             // own name while the names are sorted.
-                            String TemP = ID[i];
-                            ID[i] = ID[j]; ID[j] = TemP;
-                            TemP = Name[i]; Name[i] = Name[j]; Name[j] = TemP;
+                            String Temp = ID[i];
+                            ID[i] = ID[j]; ID[j] = Temp;
+                            Temp = Name[i]; Name[i] = Name[j]; Name[j] = Temp;
                         }
                 // Create an array and add the processes
                 string Data = "";
