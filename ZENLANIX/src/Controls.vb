@@ -167,16 +167,16 @@ Public Module Controls
                 ' lets the WPF PNG decoder turn it into a BitmapSource whatever the original
                 ' format.
                 tmpImage = System.Drawing.Bitmap.FromFile(src)
-                Dim memStraem = New System.IO.MemoryStream
-                tmpImage.Save(memStraem, System.Drawing.Imaging.ImageFormat.Png)
+                Dim memStream = New System.IO.MemoryStream
+                tmpImage.Save(memStream, System.Drawing.Imaging.ImageFormat.Png)
                 ' Copied into memory, so the file is released at once.
                 tmpImage.Dispose()
 
                 ' Save leaves the stream positioned at its end. Without rewinding, the decoder
                 ' would start reading past the data.
-                memStraem.Position = 0
+                memStream.Position = 0
 
-                Dim pngDecoder = New PngBitmapDecoder(memStraem, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
+                Dim pngDecoder = New PngBitmapDecoder(memStream, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
                 ' Only the first frame is used, so a multi-frame image shows its first frame.
                 bSource = pngDecoder.Frames(0)
             End If
